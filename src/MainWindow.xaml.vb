@@ -697,6 +697,8 @@ Partial Public Class MainWindow
         colFilter.IsActive = Not AreAllValuesSelected(colFilter,
                                                      values)
 
+        ' Rebuilt so Select All's tick matches the new selection.
+        BuildParameterFilterMenu(colFilter)
         UpdateParameterFilterButton(colFilter)
 
         _parameterView.Refresh()

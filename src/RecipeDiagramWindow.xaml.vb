@@ -36,8 +36,8 @@ Partial Public Class RecipeDiagramWindow
     ' Basic sizing for the first version.
     Private Const NodeWidth As Double = 300
     ''' <summary>
-    ''' Base height of a box with no parameters, which holds the type and name lines. Each parameter
-    ''' panel adds its own height to this.
+    ''' Base height of a box with no parameters, which holds the type line and a one-line name. A
+    ''' wrapped name's further lines and each parameter panel add their own height to this.
     ''' </summary>
     Private Const MinimumNodeHeight As Double = 72
     Private Const HorizontalSpacing As Double = 100
@@ -473,10 +473,10 @@ Partial Public Class RecipeDiagramWindow
     End Function
 
     ''' <summary>
-    ''' Height is the 72 base plus the measured height of every parameter panel. The panels are
-    ''' built here only to be measured and are then discarded. DrawRecipeNode builds its own copies,
-    ''' so both must pass the same CreateParameterPanel arguments or the box will not fit its
-    ''' content.
+    ''' Height is the 72 base plus a wrapped name's further lines and the measured height of every
+    ''' parameter panel. The panels are built here only to be measured and are then discarded.
+    ''' DrawRecipeNode builds its own copies, so both must pass the same CreateParameterPanel
+    ''' arguments or the box will not fit its content.
     ''' </summary>
     Private Function GetNodeHeight(
         node As FhxRecipeTreeNode,
@@ -486,6 +486,13 @@ Partial Public Class RecipeDiagramWindow
 
         Dim parameterRows As List(Of FhxParameterAnalysisRow) = GetNodeParameterRows(node, procedureName, unitProcedureStep, operationStep)
         Dim parameterHeight As Double = MinimumNodeHeight
+
+        ' The base height holds a one-line name; a name that wraps adds its further lines.
+        Dim nameTextBlock As New TextBlock With {.Text = node.DisplayName, .FontSize = 15, .FontWeight = FontWeights.Bold, .TextWrapping = TextWrapping.Wrap}
+        nameTextBlock.Measure(New Size(Double.PositiveInfinity, Double.PositiveInfinity))
+        Dim oneLineHeight As Double = nameTextBlock.DesiredSize.Height
+        nameTextBlock.Measure(New Size(300 - 24, Double.PositiveInfinity))
+        parameterHeight += nameTextBlock.DesiredSize.Height - oneLineHeight
 
         For Each parameterRow In parameterRows
             Dim phaseName As String = If(NormalizeDefinitionType(node.DefinitionType) = "PHASE", node.DisplayName, "")
