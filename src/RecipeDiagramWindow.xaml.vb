@@ -33,7 +33,6 @@ Partial Public Class RecipeDiagramWindow
 
     End Class
 
-    ' Basic sizing for the first version.
     Private Const NodeWidth As Double = 300
     ''' <summary>
     ''' Base height of a box with no parameters, which holds the type line and a one-line name. A
@@ -106,11 +105,7 @@ Partial Public Class RecipeDiagramWindow
         _maximumRight = 0
         _maximumBottom = 0
 
-        Dim procedureName As String = _procedureName
-        Dim unitProcedureStep As String = _unitProcedureStep
-        Dim operationStep As String = _operationStep
-
-        DrawNode(rootNode, 0, procedureName, unitProcedureStep, operationStep)
+        DrawNode(rootNode, 0, _procedureName, _unitProcedureStep, _operationStep)
 
         ' Provide a reasonable scrollable canvas size.
         DiagramCanvas.Width = Math.Max(1000, _maximumRight + MarginSize)
@@ -491,7 +486,7 @@ Partial Public Class RecipeDiagramWindow
         Dim nameTextBlock As New TextBlock With {.Text = node.DisplayName, .FontSize = 15, .FontWeight = FontWeights.Bold, .TextWrapping = TextWrapping.Wrap}
         nameTextBlock.Measure(New Size(Double.PositiveInfinity, Double.PositiveInfinity))
         Dim oneLineHeight As Double = nameTextBlock.DesiredSize.Height
-        nameTextBlock.Measure(New Size(300 - 24, Double.PositiveInfinity))
+        nameTextBlock.Measure(New Size(NodeWidth - 24, Double.PositiveInfinity))
         parameterHeight += nameTextBlock.DesiredSize.Height - oneLineHeight
 
         For Each parameterRow In parameterRows
@@ -499,7 +494,7 @@ Partial Public Class RecipeDiagramWindow
             Dim panel As Border = CreateParameterPanel(node.DefinitionType, parameterRow, operationStep, phaseName)
             ' 276 is the content width inside a node: 300 minus 10 padding and 2 border on each
             ' side.
-            panel.Width = 300 - 24
+            panel.Width = NodeWidth - 24
             panel.Measure(New Size(panel.Width, Double.PositiveInfinity))
             parameterHeight += panel.DesiredSize.Height
         Next
