@@ -187,13 +187,13 @@ Partial Public Class MainWindow
     Private Shared Function GetParameterPropertyValue(row As FhxParameterAnalysisRow,
                                                       propertyName As String) As String
 
-        Dim property_ = GetType(FhxParameterAnalysisRow).GetProperty(propertyName)
+        Dim propertyInfo = GetType(FhxParameterAnalysisRow).GetProperty(propertyName)
 
-        If property_ Is Nothing Then
+        If propertyInfo Is Nothing Then
             Return ""
         End If
 
-        Dim value = property_.GetValue(row)
+        Dim value = propertyInfo.GetValue(row)
 
         If value Is Nothing Then
             Return ""
@@ -699,7 +699,7 @@ Partial Public Class MainWindow
 
         ' Rebuilt so Select All's tick matches the new selection.
         BuildParameterFilterMenu(colFilter)
-        UpdateParameterFilterButton(colFilter)
+        UpdateFilterButton(colFilter)
 
         _parameterView.Refresh()
 
@@ -741,7 +741,7 @@ Partial Public Class MainWindow
 
         ' Rebuilt so each value item's tick matches the new selection.
         BuildParameterFilterMenu(colFilter)
-        UpdateParameterFilterButton(colFilter)
+        UpdateFilterButton(colFilter)
         _parameterView.Refresh()
 
     End Sub
@@ -767,7 +767,7 @@ Partial Public Class MainWindow
 
         colFilter.IsActive = False
 
-        UpdateParameterFilterButton(colFilter)
+        UpdateFilterButton(colFilter)
 
         _parameterView.Refresh()
 
@@ -804,7 +804,7 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' Shared by all three grids. A bold "▼*" marks a column with an active filter.
     ''' </summary>
-    Private Shared Sub UpdateParameterFilterButton(colFilter As ColumnFilter)
+    Private Shared Sub UpdateFilterButton(colFilter As ColumnFilter)
 
         If colFilter.Button Is Nothing Then
             Return
@@ -828,19 +828,19 @@ Partial Public Class MainWindow
         For Each colFilter In _parameterColumnFilters.Values
             colFilter.IsActive = False
             colFilter.SelectedValues.Clear()
-            UpdateParameterFilterButton(colFilter)
+            UpdateFilterButton(colFilter)
         Next
 
         For Each colFilter In _phaseUsageColumnFilters.Values
             colFilter.IsActive = False
             colFilter.SelectedValues.Clear()
-            UpdateParameterFilterButton(colFilter)
+            UpdateFilterButton(colFilter)
         Next
 
         For Each colFilter In _parameterChainsColumnFilters.Values
             colFilter.IsActive = False
             colFilter.SelectedValues.Clear()
-            UpdateParameterFilterButton(colFilter)
+            UpdateFilterButton(colFilter)
         Next
 
         _parameterColumnFilters.Clear()
@@ -937,7 +937,7 @@ Partial Public Class MainWindow
             colFilter.IsActive = True
         End If
 
-        UpdateParameterFilterButton(colFilter)
+        UpdateFilterButton(colFilter)
         _phaseUsageView.Refresh()
         ' Rebuilt after the refresh so the value list reflects the updated filters.
         BuildPhaseUsageFilterMenu(colFilter)
@@ -960,7 +960,7 @@ Partial Public Class MainWindow
         GetPhaseUsageDistinctValues(colFilter.PropertyName)
         colFilter.IsActive = Not AreAllValuesSelected(colFilter, values)
 
-        UpdateParameterFilterButton(colFilter)
+        UpdateFilterButton(colFilter)
         _phaseUsageView.Refresh()
         BuildPhaseUsageFilterMenu(colFilter)
         e.Handled = True
@@ -977,7 +977,7 @@ Partial Public Class MainWindow
 
         colFilter.IsActive = False
         colFilter.SelectedValues.Clear()
-        UpdateParameterFilterButton(colFilter)
+        UpdateFilterButton(colFilter)
 
         _phaseUsageView.Refresh()
         _phaseUsageFilterMenu.IsOpen = False
@@ -1048,7 +1048,7 @@ Partial Public Class MainWindow
             colFilter.IsActive = True
         End If
 
-        UpdateParameterFilterButton(colFilter)
+        UpdateFilterButton(colFilter)
         _parameterChainsView.Refresh()
         BuildParameterChainsFilterMenu(colFilter)
     End Sub
@@ -1069,7 +1069,7 @@ Partial Public Class MainWindow
         Dim values As List(Of String) = GetParameterChainsDistinctValues(colFilter.PropertyName)
         colFilter.IsActive = Not AreAllValuesSelected(colFilter, values)
 
-        UpdateParameterFilterButton(colFilter)
+        UpdateFilterButton(colFilter)
         _parameterChainsView.Refresh()
         BuildParameterChainsFilterMenu(colFilter)
         e.Handled = True
@@ -1082,7 +1082,7 @@ Partial Public Class MainWindow
 
         colFilter.IsActive = False
         colFilter.SelectedValues.Clear()
-        UpdateParameterFilterButton(colFilter)
+        UpdateFilterButton(colFilter)
         _parameterChainsView.Refresh()
         _parameterChainsFilterMenu.IsOpen = False
     End Sub
@@ -1959,15 +1959,15 @@ Partial Public Class MainWindow
         ' next child.
         For Each childNode In currentNode.Children
 
-            Dim matchedNode As RecipeNodeContext =
+            Dim matchedContext As RecipeNodeContext =
                 FindRecipeNodeContext(childNode,
                                       targetNode,
                                       activeProcedureName,
                                       activeUnitProcedureStep,
                                       activeOperationStep)
 
-            If matchedNode IsNot Nothing Then
-                Return matchedNode
+            If matchedContext IsNot Nothing Then
+                Return matchedContext
             End If
 
         Next

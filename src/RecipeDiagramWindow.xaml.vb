@@ -480,14 +480,14 @@ Partial Public Class RecipeDiagramWindow
         operationStep As String) As Double
 
         Dim parameterRows As List(Of FhxParameterAnalysisRow) = GetNodeParameterRows(node, procedureName, unitProcedureStep, operationStep)
-        Dim parameterHeight As Double = MinimumNodeHeight
+        Dim nodeHeight As Double = MinimumNodeHeight
 
         ' The base height holds a one-line name; a name that wraps adds its further lines.
         Dim nameTextBlock As New TextBlock With {.Text = node.DisplayName, .FontSize = 15, .FontWeight = FontWeights.Bold, .TextWrapping = TextWrapping.Wrap}
         nameTextBlock.Measure(New Size(Double.PositiveInfinity, Double.PositiveInfinity))
         Dim oneLineHeight As Double = nameTextBlock.DesiredSize.Height
         nameTextBlock.Measure(New Size(NodeWidth - 24, Double.PositiveInfinity))
-        parameterHeight += nameTextBlock.DesiredSize.Height - oneLineHeight
+        nodeHeight += nameTextBlock.DesiredSize.Height - oneLineHeight
 
         For Each parameterRow In parameterRows
             Dim phaseName As String = If(NormalizeDefinitionType(node.DefinitionType) = "PHASE", node.DisplayName, "")
@@ -496,10 +496,10 @@ Partial Public Class RecipeDiagramWindow
             ' side.
             panel.Width = NodeWidth - 24
             panel.Measure(New Size(panel.Width, Double.PositiveInfinity))
-            parameterHeight += panel.DesiredSize.Height
+            nodeHeight += panel.DesiredSize.Height
         Next
 
-        Return parameterHeight
+        Return nodeHeight
     End Function
 
     ''' <summary>
