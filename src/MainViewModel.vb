@@ -8,10 +8,6 @@ Imports BatchA.DeltaV.Fhx
 Public Class MainViewModel
     Implements INotifyPropertyChanged
 
-    Public Sub New()
-
-    End Sub
-
     Public Property Status As String = "Ready."
     Public Property AppVersion As String
 
